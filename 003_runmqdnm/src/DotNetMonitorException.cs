@@ -1,0 +1,135 @@
+using System;
+
+namespace runmqdnm
+{
+  /// <summary>
+  /// Carries a message identifier plus up to three string inserts and one numeric insert, filled in
+  /// after construction as well as by the constructors, and turns them into operator messages in
+  /// DisplayMessage.
+  /// </summary>
+  internal class DotNetMonitorException : Exception
+  {
+    private const string sccsid = "@(#) MQMBID sn=p931-L221006.DE su=_dnSbd0V_Ee2dRqwBk3Fcvg pn=basedotnet/runmqdnm/pc/winnt/DotNetMonitorException.cs" ;
+
+    // Message identifiers handled by DisplayMessage
+    private const uint RC_BAD_MESSAGE_FAILURE = 0x00008370;
+    /// <summary>
+    /// Identifiers without a case below display nothing from DisplayMessage, so a new identifier
+    /// needs its own case with the inserts it expects.
+    /// </summary>
+    private const uint rdmRC_SYSTEM_QUEUE_MISSING = 0x40008371;
+    private const uint rdmRC_PCF_QUEUE_MISSING = 0x40008372;
+    private const uint rdmRC_INIT_QUEUE_MISSING = 0x40008373;
+    private const uint rdmRC_OPEN_INIT_QUEUE_REASON = 0x10008382;
+    private const uint rdmRC_CONNECT_XA_FAILED = 0x40008383;
+    private const uint rdmRC_OPEN_QUEUE_FAILED = 0x40008381;
+    private const uint rdmRC_COMPLETION_TIMEOUT_EXPIRED = 0x40008380;
+
+    // Define Field Names
+
+    internal uint exceptionType;
+    /// <summary>
+    /// These inserts are public because callers overwrite them after catching; ProcessQueue sets
+    /// the int to the backout threshold and the first two strings to queue manager and queue names.
+    /// </summary>
+    public int intValue = 0;
+    public string strValue1 = null;
+    public string strValue2 = null;
+    public string strValue3 = null;
+    //-----------------------------------------------------------------------
+    // Constructor
+    //-----------------------------------------------------------------------
+
+    internal DotNetMonitorException(uint type)
+    {
+      exceptionType = type;
+    }
+
+    internal DotNetMonitorException(uint type, int valuehint)
+      : this(type)
+    {
+      intValue = valuehint;
+    }
+
+    internal DotNetMonitorException(uint type, string valuehint)
+      : this(type)
+    {
+      strValue1 = valuehint;
+    }
+
+    internal DotNetMonitorException(uint type, string valuehint1, string valuehint2)
+      : this(type, valuehint1)
+    {
+      strValue2 = valuehint2;
+    }
+
+    /// <summary>
+    /// Inserts are reset before each identifier sets only the ones it uses, so values from an
+    /// earlier message cannot leak into this one.
+    /// </summary>
+    internal void DisplayMessage()
+    {
+      bool additionalMessage = false;
+      IBM.WMQ.CommonServices.SetValidInserts();
+      switch (this.exceptionType)
+      {
+        // A bad-message failure shows only the generic bad-message text, which is added after the
+        // switch.
+        case RC_BAD_MESSAGE_FAILURE:
+          additionalMessage = true;
+          break;
+        case rdmRC_SYSTEM_QUEUE_MISSING:
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
+          IBM.WMQ.CommonServices.DisplayMessage(null, exceptionType, 0x00000020);
+          additionalMessage = true;
+          break;
+        case rdmRC_PCF_QUEUE_MISSING:
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
+          IBM.WMQ.CommonServices.DisplayMessage(null, exceptionType, 0x00000020);
+          additionalMessage = true;
+          break;
+        case rdmRC_INIT_QUEUE_MISSING:
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
+          IBM.WMQ.CommonServices.CommentInsert2 = this.strValue2;
+          IBM.WMQ.CommonServices.DisplayMessage(null, exceptionType, 0x00000020);
+          additionalMessage = true;
+          break;
+        // Here the first string is the queue manager name passed as the message source, so the
+        // comment inserts come from the second and third strings instead of the first.
+        case rdmRC_OPEN_INIT_QUEUE_REASON:
+          IBM.WMQ.CommonServices.ArithInsert1 = (uint)this.intValue;
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue2;
+          IBM.WMQ.CommonServices.CommentInsert2 = this.strValue3;
+          // The same message is shown twice with different flag values, so it reaches both
+          // destinations those flags select.
+          IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0x00000020);
+          IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0xF0000010);
+          break;
+        case rdmRC_CONNECT_XA_FAILED:
+          IBM.WMQ.CommonServices.ArithInsert1 = (uint)this.intValue;
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue2;
+          IBM.WMQ.CommonServices.CommentInsert2 = this.strValue3;
+          IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0x00000020);
+          IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0xF0000010);
+          break;
+        case rdmRC_OPEN_QUEUE_FAILED:
+          IBM.WMQ.CommonServices.ArithInsert1 = (uint)this.intValue;
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
+          IBM.WMQ.CommonServices.DisplayMessage(null, this.exceptionType, 0x00000020);
+          break;
+        case rdmRC_COMPLETION_TIMEOUT_EXPIRED:
+          IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
+          IBM.WMQ.CommonServices.DisplayMessage(null, this.exceptionType, 0x00000020);
+          break;
+        default:
+          break;
+      }
+      // The queue-missing cases fall through to here so the missing-queue detail is followed by
+      // the generic bad-message text.
+      if (additionalMessage)
+      {
+        IBM.WMQ.CommonServices.DisplayMessage(null, DotNetMonitorException.RC_BAD_MESSAGE_FAILURE, 0x00000020);
+      }
+    }
+  }
+}
