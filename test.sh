@@ -17,4 +17,5 @@ wait_port 1414; wait_port 1415
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 mono "$runner" \
   001_IBMWMQ/tests/bin/Release/net48/IBM.WMQ.Tests.dll \
+  003_runmqdnm/tests/bin/Release/net48/runmqdnm.Tests.dll \
   -noshadow -parallel none
