@@ -18,4 +18,5 @@ runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.cons
 mono "$runner" \
   001_IBMWMQ/tests/bin/Release/net48/IBM.WMQ.Tests.dll \
   003_runmqdnm/tests/bin/Release/net48/runmqdnm.Tests.dll \
+  004_IBMWMQNmqi/tests/bin/Release/net48/WmqDotnetXAMonitor.Tests.dll \
   -noshadow -parallel none
