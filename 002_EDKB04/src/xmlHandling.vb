@@ -1363,6 +1363,7 @@ exithere:
                 ccmd.Parameters.Add(New SqlParameter("@avq_auth_extl_ref1", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, Ref2))
                 ccmd.ExecuteNonQuery()
                 m_log.log("EDKB04: DBHandling.Verfuegungsrecht Update EDOKA-Dokument" & Docid & " " & Ref1 & " " & Ref2 & " erfolgreich ", 1)
+                Return True
             Catch ex As Exception
                 m_log.log("EDKB04: DBHandling.Verfuegungsrecht Update EDOKA-Dokument" & Docid & " " & Ref1 & " " & Ref2 & " nicht erfolgreich : " & ex.Message, 3)
             Finally

@@ -2,6 +2,8 @@
 // each entry is appended with its time and level to the log file EDKB04.log beside the program.
 using System;
 using System.IO;
+using System.Reflection;
+using System.Runtime.CompilerServices;
 
 namespace Common
 {
@@ -22,15 +24,15 @@ namespace bms
         private static readonly object fileLock = new object();
         private readonly int level;
         private readonly string jobType;
+        private readonly string filePath;
 
+        [MethodImpl(MethodImplOptions.NoInlining)]
         public Logging(global::Common.Common.LogLevel LogLevel, global::Common.Common.JobType jobType)
         {
             level = (int)LogLevel;
             this.jobType = jobType.ToString();
+            filePath = Path.Combine(Path.GetDirectoryName(Assembly.GetCallingAssembly().Location), "EDKB04.log");
         }
-
-        /// <summary>The log file, beside the program's entry assembly</summary>
-        public static string FilePath => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EDKB04.log");
 
         /// <summary>Writes msg when its type (0 debug, 1 information, 2 warning, 3 error) reaches the level</summary>
         public void Log(string msg, int type)
@@ -38,7 +40,7 @@ namespace bms
             if (type < level)
                 return;
             lock (fileLock)
-                File.AppendAllText(FilePath, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " [" + type + "] " + msg + Environment.NewLine);
+                File.AppendAllText(filePath, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " [" + type + "] " + msg + Environment.NewLine);
         }
 
         public void Start() => Log("Job " + jobType + " started", 1);

@@ -59,6 +59,13 @@ class TdsType
         return new TdsType { Type = NVARCHAR, MaxLength = size > 0 && size <= 4000 ? size * 2 : 0xFFFF };
     }
 
+    /// <summary>The fixed-length type of a column that holds no nulls, where there is one.</summary>
+    public TdsType NotNull()
+    {
+        byte type = (Type, MaxLength) switch { (INTN, 2) => 0x34, (INTN, 4) => 0x38, (INTN, 8) => 0x7F, (BITN, _) => 0x32, (FLTN, 8) => 0x3E, _ => Type };
+        return new TdsType { Type = type, MaxLength = MaxLength, Precision = Precision, Scale = Scale };
+    }
+
     public static TdsType Read(BinaryReader r)
     {
         var t = new TdsType { Type = r.ReadByte() };
@@ -164,8 +171,11 @@ class TdsType
         bool isNull = value == null || value is DBNull;
         switch (Type)
         {
+            case 0x34: w.Write(Convert.ToInt16(value)); return;
             case 0x38: w.Write(Convert.ToInt32(value)); return;
             case 0x7F: w.Write(Convert.ToInt64(value)); return;
+            case 0x32: w.Write((byte)(Convert.ToBoolean(value) ? 1 : 0)); return;
+            case 0x3E: w.Write(Convert.ToDouble(value)); return;
             case INTN:
                 w.Write((byte)(isNull ? 0 : MaxLength));
                 if (isNull) return;
@@ -448,8 +458,11 @@ class Session
         if (procedure.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
             ok = true;
+            // SET options made inside sp_executesql last for its run only, as in SQL Server.
+            (bool fmtOnlyBefore, bool browseBefore) = (fmtOnly, browse);
             foreach (string statement in Split((string)parameters[0].Value))
                 if (!(ok = Run(statement, parameters.Skip(2).ToList(), w, DONEINPROC))) break;
+            (fmtOnly, browse) = (fmtOnlyBefore, browseBefore);
             if (ok) ReturnStatus(w);
         }
         else
@@ -557,8 +570,8 @@ class Session
         var columns = reader.GetColumnSchema();
         var types = columns.Select(c => TdsType.For(c.DataType ?? typeof(string), c.ColumnSize ?? -1)).ToArray();
         for (int i = 0; i < columns.Count; i++)
-            if ((columns[i].IsAutoIncrement == true || columns[i].IsIdentity == true) && types[i].Type == TdsType.INTN)
-                types[i] = new TdsType { Type = (byte)(types[i].MaxLength == 8 ? 0x7F : 0x38), MaxLength = types[i].MaxLength }; // identity: not null
+            if (columns[i].AllowDBNull == false)
+                types[i] = types[i].NotNull(); // as SQL Server describes a NOT NULL column
         w.Write((byte)0x81);
         w.Write((ushort)columns.Count);
         for (int i = 0; i < columns.Count; i++)
