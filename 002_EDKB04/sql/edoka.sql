@@ -2,6 +2,7 @@
 -- program's statements on to it). Run as the database owner; the schema dbo is on its search path.
 drop schema if exists dbo cascade;
 create schema dbo;
+alter role current_user set search_path = dbo, public;
 set search_path = dbo;
 
 create function scope_identity() returns bigint language sql as 'select lastval()';
