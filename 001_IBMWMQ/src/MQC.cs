@@ -12,8 +12,6 @@ namespace IBM.WMQ
 		public const string TRANSPORT_MQSERIES_MANAGED = "MQSeries Managed Client";
 
 		// Completion codes
-		public const int MQCC_OK = 0;
-		public const int MQCC_WARNING = 1;
 		public const int MQCC_FAILED = 2;
 
 		// Reason codes
@@ -21,16 +19,10 @@ namespace IBM.WMQ
 		public const int MQRC_BACKED_OUT = 2003;
 		public const int MQRC_CONNECTION_BROKEN = 2009;
 		public const int MQRC_GET_INHIBITED = 2016;
-		public const int MQRC_HOBJ_ERROR = 2019;
 		public const int MQRC_NO_MSG_AVAILABLE = 2033;
-		public const int MQRC_NOT_OPEN_FOR_INPUT = 2037;
-		public const int MQRC_NOT_OPEN_FOR_INQUIRE = 2038;
-		public const int MQRC_NOT_OPEN_FOR_OUTPUT = 2039;
-		public const int MQRC_NOT_OPEN_FOR_SET = 2040;
 		public const int MQRC_PUT_INHIBITED = 2051;
 		public const int MQRC_Q_MGR_NAME_ERROR = 2058;
 		public const int MQRC_Q_MGR_NOT_AVAILABLE = 2059;
-		public const int MQRC_SELECTOR_ERROR = 2067;
 		public const int MQRC_UNKNOWN_OBJECT_NAME = 2085;
 		public const int MQRC_FORMAT_ERROR = 2110;
 		public const int MQRC_Q_MGR_QUIESCING = 2161;
@@ -41,7 +33,6 @@ namespace IBM.WMQ
 		// Open options
 		public const int MQOO_INPUT_AS_Q_DEF = 0x00000001;
 		public const int MQOO_INPUT_SHARED = 0x00000002;
-		public const int MQOO_INPUT_EXCLUSIVE = 0x00000004;
 		public const int MQOO_OUTPUT = 0x00000010;
 		public const int MQOO_INQUIRE = 0x00000020;
 		public const int MQOO_SET = 0x00000040;
@@ -62,7 +53,6 @@ namespace IBM.WMQ
 		// Put message options
 		public const int MQPMO_NONE = 0x00000000;
 		public const int MQPMO_SYNCPOINT = 0x00000002;
-		public const int MQPMO_NO_SYNCPOINT = 0x00000004;
 		public const int MQPMO_DEFAULT_CONTEXT = 0x00000020;
 		public const int MQPMO_PASS_IDENTITY_CONTEXT = 0x00000100;
 		public const int MQPMO_PASS_ALL_CONTEXT = 0x00000200;
@@ -71,7 +61,6 @@ namespace IBM.WMQ
 		public const int MQWI_UNLIMITED = -1;
 
 		// Integer attribute selectors
-		public const int MQIA_INHIBIT_GET = 9;
 		public const int MQIA_INHIBIT_PUT = 10;
 		public const int MQIA_OPEN_INPUT_COUNT = 17;
 		public const int MQIA_BACKOUT_THRESHOLD = 22;
@@ -80,14 +69,11 @@ namespace IBM.WMQ
 		public const int MQCA_DEAD_LETTER_Q_NAME = 2006;
 		public const int MQCA_BACKOUT_REQ_Q_NAME = 2019;
 
-		// Inhibit get and put values
-		public const int MQQA_GET_ALLOWED = 0;
-		public const int MQQA_GET_INHIBITED = 1;
+		// Inhibit put values
 		public const int MQQA_PUT_ALLOWED = 0;
 		public const int MQQA_PUT_INHIBITED = 1;
 
 		// Persistence
-		public const int MQPER_NOT_PERSISTENT = 0;
 		public const int MQPER_PERSISTENT = 1;
 		public const int MQPER_PERSISTENCE_AS_Q_DEF = 2;
 

@@ -5,7 +5,7 @@ namespace IBM.WMQ
 	/// <summary> An MQI call that did not complete: its completion and reason codes</summary>
 	public class MQException : Exception
 	{
-		/// <summary>MQCC_WARNING or MQCC_FAILED</summary>
+		/// <summary>MQCC_FAILED</summary>
 		public int CompletionCode;
 
 		/// <summary>The MQRC_* reason code</summary>

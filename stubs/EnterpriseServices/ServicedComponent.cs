@@ -21,7 +21,7 @@ namespace System.EnterpriseServices
         public TransactionOption Value { get; }
     }
 
-    public abstract class ServicedComponent : IDisposable
+    public abstract class ServicedComponent
     {
         protected ServicedComponent()
         {
@@ -38,8 +38,6 @@ namespace System.EnterpriseServices
         protected internal virtual void Activate() { }
 
         protected internal virtual void Deactivate() { }
-
-        public void Dispose() => Deactivate();
     }
 
     public sealed class ContextUtil
