@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
+using System.Threading;
 using System.Transactions;
 
 namespace IBM.WMQ
@@ -11,6 +12,7 @@ namespace IBM.WMQ
 	public class MQQueueManager : MQManagedObject
 	{
 		private int characterSet;
+		private static int branches;
 
 		public MQQueueManager()
 			: this("")
@@ -64,7 +66,9 @@ namespace IBM.WMQ
 			Transaction transaction = Transaction.Current;
 			if (transaction != null)
 			{
-				transaction.EnlistVolatile(new MQEnlistment(this, transaction.TransactionInformation.LocalIdentifier), EnlistmentOptions.None);
+				// Each connection's unit of work is a branch of its own within the transaction.
+				string xid = transaction.TransactionInformation.LocalIdentifier + "." + Interlocked.Increment(ref branches);
+				transaction.EnlistVolatile(new MQEnlistment(this, xid), EnlistmentOptions.None);
 			}
 		}
 
@@ -94,10 +98,14 @@ namespace IBM.WMQ
 			connection.Call("BACK", null);
 		}
 
-		/// <summary>Commits the unit of work and ends the connection</summary>
+		/// <summary>Commits the unit of work and ends the connection; a connection that is already
+		/// broken or ended has nothing left to end.</summary>
 		public void Disconnect()
 		{
-			connection.Call("DISC", null);
+			if (connection.IsOpen)
+			{
+				connection.Call("DISC", null);
+			}
 			connection.Close();
 		}
 
@@ -133,7 +141,7 @@ namespace IBM.WMQ
 	}
 
 	/// <summary> The part a queue manager connection takes in a System.Transactions transaction:
-	/// prepare puts its unit of work in doubt under the transaction's identifier, and the outcome
+	/// prepare puts its unit of work in doubt under its branch of the transaction, and the outcome
 	/// resolves it. A unit whose outcome cannot be delivered stays in doubt for recovery.</summary>
 	internal sealed class MQEnlistment : IEnlistmentNotification
 	{

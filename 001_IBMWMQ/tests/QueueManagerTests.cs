@@ -143,12 +143,16 @@ namespace IBM.WMQ.Tests
             MQQueue queue = reader.AccessQueue("TEST.XA", InputOutput);
             Drain(queue);
 
+            // Two connections in one transaction: each unit of work is a branch of its own.
             using (var scope = new TransactionScope())
             {
                 var qm = new MQQueueManager();
                 Put(qm.AccessQueue("TEST.XA", MQC.MQOO_OUTPUT), "committed", MQC.MQPMO_SYNCPOINT);
+                var other = new MQQueueManager();
+                Put(other.AccessQueue("TEST.XA", MQC.MQOO_OUTPUT), "committed too", MQC.MQPMO_SYNCPOINT);
                 scope.Complete();
             }
+            Assert.Equal(0, Get(queue, MQC.MQGMO_WAIT, 2000).BackoutCount);
             Assert.Equal(0, Get(queue, MQC.MQGMO_WAIT, 2000).BackoutCount);
 
             Put(queue, "rolled back");

@@ -119,6 +119,13 @@ namespace runmqdnm.Tests
         }
 
         [Fact]
+        public void BrokenConnectionExitsWith40()
+        {
+            Put("MONITOR.QUEUE", "x");
+            Assert.Equal(40, Main("-m", "QM1", "-q", "MONITOR.QUEUE", "-a", "runmqdnm.Tests.dll", "-c", "runmqdnm.Tests.DisconnectingTrigger", "-t", "1"));
+        }
+
+        [Fact]
         public void TriggerMessageGivesQueueManagerQueueAndUserDataOptions()
         {
             string tmc = "TMC " + "   2" + "MONITOR.QUEUE".PadRight(48) + new string(' ', 48 + 64 + 4 + 256 + 128)
@@ -170,7 +177,7 @@ namespace runmqdnm.Tests
 
             DotNetMonitorBaseObject.applicationRC = 0;
             Assert.Equal(20, Main("-m", "QM1", "-q", "MONITOR.QUEUE", "-a", "runmqdnm.Tests.dll"));
-            Assert.Contains("AMQ8381: The assembly 'runmqdnm.Tests.dll' holds 3 classes", console.ToString());
+            Assert.Contains("AMQ8381: The assembly 'runmqdnm.Tests.dll' holds 4 classes", console.ToString());
 
             Environment.SetEnvironmentVariable("MQSERVER", "SYSTEM.DEF.SVRCONN/TCP/127.0.0.1(1)");
             DotNetMonitorBaseObject.applicationRC = 0;

@@ -25,6 +25,15 @@ namespace runmqdnm.Tests
         }
     }
 
+    /// <summary>Ends the connection under the monitor, as a queue manager that goes away does.</summary>
+    public class DisconnectingTrigger : IMQObjectTrigger
+    {
+        public void Execute(MQQueueManager queueManager, MQQueue queue, MQMessage message, string param)
+        {
+            queueManager.Disconnect();
+        }
+    }
+
     /// <summary>A COM+ component: votes to abort the first message it sees, then records.</summary>
     public class TransactionalTrigger : ServicedComponent, IMQObjectTrigger
     {
