@@ -137,6 +137,28 @@ namespace IBM.WMQ.Tests
         }
 
         [Fact]
+        public void ExamplePutsEachFileOrEachLineAsSingleByteText()
+        {
+            var qm = new MQQueueManager("QM1");
+            MQQueue queue = qm.AccessQueue("TEST.QUEUE", InputOutput);
+            Drain(queue);
+            string file = System.IO.Path.GetTempFileName();
+            System.IO.File.WriteAllText(file, "<a>Grüße</a>");
+            Assert.Equal(0, example.Put.Main(new[] { "TEST.QUEUE", file }));
+            Console.SetIn(new System.IO.StringReader("one\ntwo\n"));
+            Assert.Equal(0, example.Put.Main(new[] { "TEST.QUEUE" }));
+
+            foreach (string text in new[] { "<a>Grüße</a>", "one", "two" })
+            {
+                MQMessage message = Get(queue);
+                Assert.Equal(MQC.MQFMT_STRING, message.Format);
+                Assert.Equal(819, message.CharacterSet);
+                Assert.Equal(text, message.ReadString(message.MessageLength));
+            }
+            qm.Disconnect();
+        }
+
+        [Fact]
         public void TransactionsCommitRollBackAndLeaveUnitsInDoubt()
         {
             var reader = new MQQueueManager();

@@ -92,7 +92,7 @@ static class Program
                 int reason = 0;
                 try
                 {
-                    disconnected = Call(verb, reader, results, handles, ref unit);
+                    disconnected = Call(verb, reader, results, handles, ref unit, client.Client);
                 }
                 catch (MQError e)
                 {
@@ -127,8 +127,9 @@ static class Program
         return open;
     }
 
-    /// <summary>Reads the arguments of one call, does it and writes its results; true after DISC.</summary>
-    static bool Call(string verb, BinaryReader r, BinaryWriter w, Dictionary<int, (Queue Queue, int Options)> handles, ref UnitOfWork unit)
+    /// <summary>Reads the arguments of one call, does it and writes its results; true after DISC.
+    /// A waiting get ends with IOException when the client's connection closes.</summary>
+    static bool Call(string verb, BinaryReader r, BinaryWriter w, Dictionary<int, (Queue Queue, int Options)> handles, ref UnitOfWork unit, Socket client)
     {
         lock (Lock)
         {
@@ -189,12 +190,15 @@ static class Program
                     {
                         if (queue.GetInhibited)
                             throw new MQError(2016); // MQRC_GET_INHIBITED
+                        // A client that has gone while it waits takes nothing: the message stays.
+                        if (client.Poll(0, SelectMode.SelectRead) && client.Available == 0)
+                            throw new IOException("client gone");
                         if (queue.Messages.Count > 0)
                             break;
                         int remaining = (int)(deadline - DateTime.UtcNow).TotalMilliseconds;
                         if (wait != -1 && remaining <= 0)
                             throw new MQError(2033); // MQRC_NO_MSG_AVAILABLE
-                        Monitor.Wait(Lock, wait == -1 ? Timeout.Infinite : remaining);
+                        Monitor.Wait(Lock, wait == -1 ? 200 : Math.Min(remaining, 200));
                     }
                     Message message = queue.Messages.First.Value;
                     queue.Messages.RemoveFirst();
