@@ -256,6 +256,7 @@ Public Class ClsParameter
 
         Catch myerror As Exception
             m_log.log("EDKB04: Error Loading Params: " & myerror.Message,3)
+            If oread IsNot Nothing Then oread.Close()
             Loadparameters = myerror.Message
         End Try
 

@@ -241,7 +241,7 @@ Public Class EDKB04OP
     End Function
     ''' <summary>
     ''' LoadXml errors and a missing /action/actionId throw before the Try and reach the caller.
-    ''' Only database errors are caught and logged here.
+    ''' Database errors are logged here and rethrown.
     ''' </summary>
     Public Sub InsertMessageIntoTableEdkData(Message As String)
         Dim queryString As String
@@ -275,6 +275,7 @@ Public Class EDKB04OP
                 Catch myException As Exception
 
                     Globals.m_log.log("EDKB04: InsertMessageIntoTableXmlData Error: " & myException.ToString, 0)
+                    Throw
 
                 End Try
 
@@ -456,7 +457,8 @@ Public Class EDKB04OP
 
     ''' <summary>
     ''' Connects using the static MQEnvironment host, port and channel. If the connection or the
-    ''' open fails, myQueue stays Nothing and the first Get ends in the general Catch below.
+    ''' open fails, myQueue stays Nothing and the first Get ends in the general Catch below. Each
+    ''' poll closes its queue and disconnects at its end.
     ''' </summary>
     Private Function ReadfromMQ() As Boolean
         Dim message_got_success As Boolean
@@ -466,6 +468,7 @@ Public Class EDKB04OP
 
         IO.File.AppendAllText(Globals.appPath & "\debug.log", System.Environment.NewLine & "ReadFromMQ: Dim")
         Dim myQueue As MQQueue = Nothing
+        Dim myQueueManager As MQQueueManager = Nothing
         Dim QueueName As String
         IO.File.AppendAllText(Globals.appPath & "\debug.log", System.Environment.NewLine & "ReadFromMQ: QueueName:" & Globals.Params.MQQueueName)
         QueueName = Globals.Params.MQQueueName
@@ -479,7 +482,7 @@ Public Class EDKB04OP
             MQEnvironment.Channel = Globals.Params.MQChannel
             Try
                 IO.File.AppendAllText(Globals.appPath & "\debug.log", System.Environment.NewLine & "ReadFromMQ: New MQQueueManager")
-                Dim myQueueManager As MQQueueManager = New MQQueueManager()
+                myQueueManager = New MQQueueManager()
 
                 ' access the queue
                 IO.File.AppendAllText(Globals.appPath & "\debug.log", System.Environment.NewLine & "ReadFromMQ: AccessQueue")
@@ -588,6 +591,11 @@ Public Class EDKB04OP
         Finally
             If CInt(Globals.Params.TimerInterval) > 0 Then
             End If
+            Try
+                If myQueue IsNot Nothing Then myQueue.Close()
+            Finally
+                If myQueueManager IsNot Nothing Then myQueueManager.Disconnect()
+            End Try
         End Try
 
         'If there was not errors we were done -> no more message
@@ -602,13 +610,17 @@ Public Class EDKB04OP
     ''' <param name="strXMLContent">xml-string</param>
     ''' <returns>true wenn ok, false wenn nok.</returns>
     Private Function XMLtoObj(ByVal strXMLContent As String) As Boolean
-        ' Wizard messages go to edk_data and count as success even when the insert logged a
-        ' database error. Their exceptions are not caught here. All other messages succeed only if
-        ' xmlHandling reports Result True.
+        ' Wizard messages go to edk_data and count as success unless the insert throws. All other
+        ' messages succeed only if xmlHandling reports Result True.
         Dim returnValue As Boolean
         If IsKreditantragWizardMessage(strXMLContent) Then
-            InsertMessageIntoTableEdkData(strXMLContent)
-            returnValue = True
+            Try
+                InsertMessageIntoTableEdkData(strXMLContent)
+                returnValue = True
+            Catch ex As Exception
+                Globals.m_log.log("EDKB04: Error bei XML->Obj: " & ex.Message, 3)
+                returnValue = False
+            End Try
         Else
 
             'Start der Verarbeitung, wenn Datei eine XML ist

@@ -75,7 +75,7 @@ Public Class xmlHandling
                     Case "Adresse Stammdaten"
                         Dim medium As String = XmlHelper.GetItemValueByTagName(doc, "medium")
                         If medium = "email" Then
-                            update_Email()
+                            Me.Result = update_Email()
                         Else
                             Me.Result = update_Adresse()
                         End If
@@ -319,10 +319,9 @@ exithere:
 
             If hlp_Check_Saldierung(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum"), XmlHelper.GetItemValueByTagName(doc, "status")) Then
                 'Update saldierter Partner
+                Dim ccmd As New SqlCommand
+                Dim conn As New SqlConnection
                 Try
-
-                    Dim ccmd As New SqlCommand
-                    Dim conn As New SqlConnection
                     ccmd.CommandText = "dbo.sp_saldierter_partner"
                     ccmd.CommandTimeout = Params.SqlTimeout
                     ccmd.Parameters.Add(New SqlParameter("@nrpar00", SqlDbType.Int, 36, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, partnernr))
@@ -338,6 +337,7 @@ exithere:
                     m_log.log("EDKB04: Partner : " & partnernr.ToString() + sAction + " erfolgreich", 1)
                 Catch ex As Exception
                     m_log.log("EDKB04: Partner-Saldierung error (sp_saldierter_partner): PNR=" & partnernr.ToString & ", Msg:" & Err.Description, 3)
+                    conn.Dispose()
                     Return False
                 End Try
 
@@ -839,10 +839,10 @@ exithere:
                     mrow("Person_Nummer") = RowB("key_to")
                     mrow("Person_Obj_ID") = 0
                     If RowB("reltyp") = "reg_owner" Then
-                        mrow("BP_Person_Rel_Typ") = 6
+                        mrow("BP_Person_Rel_Typ") = 2
                     End If
                     If RowB("reltyp") = "acc_owner_lim" Then
-                        mrow("BP_Person_Rel_Typ") = 2
+                        mrow("BP_Person_Rel_Typ") = 6
                     End If
                     If RowB("reltyp") = "acc_owner" Then
                         mrow("BP_Person_Rel_Typ") = 1
@@ -900,10 +900,10 @@ exithere:
                     mrow("Person_Nummer") = partnernr
                     mrow("Person_Obj_ID") = 0
                     If RowB("reltyp") = "reg_owner" Then
-                        mrow("BP_Person_Rel_Typ") = 6
+                        mrow("BP_Person_Rel_Typ") = 2
                     End If
                     If RowB("reltyp") = "acc_owner_lim" Then
-                        mrow("BP_Person_Rel_Typ") = 2
+                        mrow("BP_Person_Rel_Typ") = 6
                     End If
                     If RowB("reltyp") = "acc_owner" Then
                         mrow("BP_Person_Rel_Typ") = 1
@@ -1144,8 +1144,8 @@ exithere:
 
     ''' <summary>
     ''' Truncates or pads a value to the column width. NAVVG00 and NEVVG00 are cut to 16 characters,
-    ''' BEPRDLG to 35 and TXRBK00 to 255. NEVVG00 is also left-padded with zeros to 12, e.g. "4711"
-    ''' gives "000000004711". Any other typ is returned unchanged.
+    ''' BEPRDLG to 35 and TXRBK00 to 255. NEVVG00 is also left-padded with zeros to 12 unless it
+    ''' holds "EBANK.", e.g. "4711" gives "000000004711". Any other typ is returned unchanged.
     ''' </summary>
     Public Function hlp_vv_format(ByVal typ As String, ByVal istring As String) As String
         Dim outstring As String = istring
@@ -1161,7 +1161,7 @@ exithere:
                 If Len(outstring) > 16 Then
                     outstring = Left(outstring, 16)
                 End If
-                If Not InStr(outstring, "EBANK.", CompareMethod.Text) Then
+                If InStr(outstring, "EBANK.", CompareMethod.Text) = 0 Then
                     Do While Len(outstring) < 12
                         outstring = "0" & outstring
                     Loop
@@ -1434,10 +1434,10 @@ exithere:
         Else
             If Len(instr) <> 0 Then
                 strA = hlp_Transformdate(instr)
-                If IsDate(strA) And CDate(strA) <= Now() And Status = "7" Then
+                If IsDate(strA) AndAlso CDate(strA) <= Now() And Status = "7" Then
                     Return True
                 Else
-                    If IsDate(strA) And CDate(strA) > Now() And Status = "7" Then
+                    If IsDate(strA) AndAlso CDate(strA) > Now() And Status = "7" Then
                         Return False
                     Else
                         Return False

@@ -20,10 +20,18 @@ Public Class MessageTests
 
     <Fact>
     Public Sub PartnerStammdatenInsertsThenUpdatesThePartnerWithItsLinks()
-        Assert.True(Handle(Partner(1001, "<nationalitaet>756</nationalitaet><geburtsDatum>19690305</geburtsDatum>" &
+        Dim relation As String = "<personbeziehung><key_to>2001</key_to><reltyp>reg_owner</reltyp><end_date></end_date></personbeziehung>"
+        Dim first As String = Partner(1001, "<nationalitaet>756</nationalitaet><geburtsDatum>19690305</geburtsDatum>" &
             "<betreuerId>42</betreuerId><is_boeko>Y</is_boeko><angestelltenArt>MA</angestelltenArt><berechtigteEmailAdressen>a@x.ch;B@y.ch</berechtigteEmailAdressen>" &
-            "<adresse><avqObjId>5001</avqObjId><Typ>D</Typ></adresse><adresse><avqObjId>5002</avqObjId><Typ>H</Typ></adresse>" &
-            "<personbeziehung><key_to>2001</key_to><reltyp>reg_owner</reltyp><end_date></end_date></personbeziehung>").Replace("<vipCode>N</vipCode>", "<vipCode>V</vipCode>")))
+            "<adresse><avqObjId>5001</avqObjId><Typ>D</Typ></adresse><adresse><avqObjId>5002</avqObjId><Typ>H</Typ></adresse>" & relation).Replace("<vipCode>N</vipCode>", "<vipCode>V</vipCode>")
+        Assert.True(Handle(first))
+        ' The same relation again keeps its row, from the partner's side and from the person's.
+        Assert.True(Handle(first))
+        Dim person As String = Partner(2002, relation.Replace("2001", "1009")).Replace("<typ>BP</typ>", "<typ>P</typ>")
+        Assert.True(Handle(person))
+        Assert.True(Handle(person))
+        Assert.Equal(1L, ServiceFixture.Scalar("select count(*) from partner_rel where bp_nr = 1001"))
+        Assert.Equal(1L, ServiceFixture.Scalar("select count(*) from partner_rel where person_nummer = 2002"))
         Dim row As DataRow = ServiceFixture.Query("select * from partner where nrpar00 = 1001").Rows(0)
         Assert.Equal("Anna Muster", row("bkpar00"))
         Assert.Equal(20, row("nrnat01"))
@@ -31,7 +39,7 @@ Public Class MessageTests
         Assert.Equal(True, row("boersenkotiert"))
         Assert.Equal(New Date(1969, 3, 5), row("gebgruenddat"))
         Assert.Equal(2L, ServiceFixture.Scalar("select count(*) from partneradresse where partnernr = 1001 and aktiv = 1"))
-        Assert.Equal(6, ServiceFixture.Scalar("select bp_person_rel_typ from partner_rel where bp_nr = 1001 and person_nummer = 2001 and aktiv = 1"))
+        Assert.Equal(2, ServiceFixture.Scalar("select bp_person_rel_typ from partner_rel where bp_nr = 1001 and person_nummer = 2001 and aktiv = 1"))
         Assert.Equal(2L, ServiceFixture.Scalar("select count(*) from partner_berechtigte_email_adresse where partner_nr = 1001"))
         Assert.Equal(2, ServiceFixture.Scalar("select sarec00 from edoka_etmia0_data where nrpar00 = 1001"))
         Assert.Equal(2, ServiceFixture.Scalar("select sarec00 from edoka_etvip0_data where nrpar00 = 1001"))
@@ -70,6 +78,7 @@ Public Class MessageTests
 
         Assert.True(Handle("<resultName>Adresse Stammdaten</resultName><medium>email</medium><AvqObjId>6002</AvqObjId><zeile1>hans@example.ch</zeile1>"))
         Assert.Equal("hans@example.ch", ServiceFixture.Scalar("select email from partneremail_data where addr_obj_id = 6002 and aktiv = 1"))
+        Assert.False(Handle("<resultName>Adresse Stammdaten</resultName><medium>email</medium><zeile1>ohne@example.ch</zeile1>"))
     End Sub
 
     <Fact>
@@ -87,6 +96,9 @@ Public Class MessageTests
         Assert.True(Handle(konto.Replace("<status>1</status>", "<status>2</status>").Replace("<adresse><avqObjId>7002</avqObjId><Typ>A</Typ></adresse>", "")))
         Assert.Equal(1L, ServiceFixture.Scalar("select count(*) from vv where nevvg00 = '000000004711' and sarec00 = 2"))
         Assert.Equal(0, ServiceFixture.Scalar("select aktiv from vvadresse where addr_obj_id = 7002"))
+
+        Assert.True(Handle(konto.Replace("4711", "EBANK.47")))
+        Assert.Equal(1L, ServiceFixture.Scalar("select count(*) from vv where nevvg00 = 'EBANK.47'"))
     End Sub
 
     <Fact>

@@ -23,9 +23,11 @@ Public Class ServiceTests
         Globals.Params.DebugMode = True
         Try
             Dim file As String = Path.Combine("watch", "drop.xml")
-            IO.File.WriteAllText(file, Wizard("TGFILE") & vbCrLf & "<?xml version=""1.0""?><message><resultName>Unbekannt</resultName></message>")
+            IO.File.WriteAllText(file, Wizard("TGFILE") & vbCrLf & "<?xml version=""1.0""?><message><resultName>Unbekannt</resultName></message>" &
+                "<?xml version=""1.0""?><action><DokumentTypNr>1</DokumentTypNr></action>")
             Assert.True(ServiceFixture.WaitFor(Function() Not IO.File.Exists(file)))
-            Assert.True(ServiceFixture.WaitFor(Function() Directory.GetFiles("debug", "drop_*split00002.err").Length = 1))
+            Assert.True(ServiceFixture.WaitFor(Function() Directory.GetFiles("debug", "drop_*.err").Length = 2))
+            Assert.Single(Directory.GetFiles("debug", "drop_*split00003.err"))
             Assert.Single(Directory.GetFiles("debug", "drop_*split00001.xml"))
             Assert.Equal(1L, ServiceFixture.Scalar("select count(*) from edk_data where tgnummer = 'tgfile'"))
         Finally
@@ -46,6 +48,13 @@ Public Class ServiceTests
         qm.AccessQueue("EDKB04.QUEUE", MQC.MQOO_OUTPUT).Put(message, New MQPutMessageOptions())
         qm.Disconnect()
         Assert.True(ServiceFixture.WaitFor(Function() CLng(ServiceFixture.Scalar("select count(*) from edk_data where tgnummer = 'tgqueue'")) = 1))
+        ' Each poll closes its queue and disconnects: one getter at most holds the queue open.
+        Threading.Thread.Sleep(4000)
+        qm = New MQQueueManager("QM1")
+        Dim count As Integer() = {0}
+        qm.AccessQueue("EDKB04.QUEUE", MQC.MQOO_INQUIRE).Inquire(New Integer() {MQC.MQIA_OPEN_INPUT_COUNT}, count, Nothing)
+        qm.Disconnect()
+        Assert.InRange(count(0), 0, 1)
     End Sub
 
     <Fact>
