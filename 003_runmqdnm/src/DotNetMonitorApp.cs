@@ -151,10 +151,8 @@ namespace runmqdnm
                                         {
                                             int InactiveIdx = -1;
                                             int ActiveOrGetting = 0;
-                                            // Scans only below threadHighWater, so the slot at
-                                            // threadHighWater itself is never counted or reused
-                                            // here.
-                                            for (idx = 0; idx < threadHighWater; idx++)
+                                            // Scans every slot up to and including threadHighWater.
+                                            for (idx = 0; idx <= threadHighWater; idx++)
                                             {
                                                 if (threadState[idx] == state.DEFINED || threadState[idx] == state.ACTIVE || threadState[idx] == state.GETTING)
                                                 {
@@ -229,13 +227,12 @@ namespace runmqdnm
         }
 
         /// <summary>
-        /// Returns UNDEFINED for any slot at or above threadHighWater, including the high-water
-        /// slot itself.
+        /// Returns UNDEFINED for any slot above threadHighWater.
         /// </summary>
         public state GetThreadState(int threadID)
         {
             state retVal = state.UNDEFINED;
-            if (threadID < threadHighWater)
+            if (threadID <= threadHighWater)
             {
                 retVal = threadState[threadID];
             }

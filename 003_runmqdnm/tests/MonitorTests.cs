@@ -22,12 +22,13 @@ namespace runmqdnm.Tests
             Console.SetOut(console);
         }
 
-        private static void Monitor(string queue, Type trigger)
+        private static DotNetMonitorApp Monitor(string queue, Type trigger)
         {
             var app = new DotNetMonitorApp();
             Assert.Equal(0u, app.ParseCommandLine(new[] { "-m", "QM1", "-q", queue, "-a", "runmqdnm.Tests.dll", "-c", trigger.FullName, "-t", "1" }));
             Assert.Equal(0u, app.InitInstance());
             app.MonitorQueue();
+            return app;
         }
 
         private static int Main(params string[] args)
@@ -76,6 +77,8 @@ namespace runmqdnm.Tests
             Assert.Equal(new[] { "a/0/", "b/0/", "c/0/" }, RecordingTrigger.Seen);
             Assert.Null(Get("MONITOR.QUEUE"));
             Assert.Equal(0u, DotNetMonitorBaseObject.applicationRC);
+            // On the empty queue the one getter, in the high-water slot 0, ends inactive.
+            Assert.Equal(DotNetMonitorApp.state.INACTIVE, Monitor("MONITOR.QUEUE", typeof(RecordingTrigger)).GetThreadState(0));
         }
 
         [Fact]
