@@ -32,7 +32,7 @@ namespace IBM.WMQ.Nmqi
       // The Process object is disposed once its id is read; the id is cached because
       // CheckIfAlreadyRunning and GetHeader both need it.
       Process p = Process.GetCurrentProcess();
-      processId = Process.GetCurrentProcess().Id;
+      processId = p.Id;
       p.Dispose();
     }
     private Hashtable connectionProperties = new Hashtable();
