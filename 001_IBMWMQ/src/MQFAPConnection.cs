@@ -430,8 +430,9 @@ namespace IBM.WMQ
                     tsh.ChangeToMultiplexing();
                 }
 
-                // Security negotiation runs once per socket. exitsActive is set only afterwards,
-                // so send and receive exits never see the handshake segments.
+                // Security negotiation runs once per socket. exitsActive is set only after it, and
+                // on a shared socket after the start-conversation flow, so send and receive exits
+                // never see the handshake segments.
                 if (!existing)
                 {
                     if (!NegotiateSecurity(out compCode, out reason))
@@ -439,7 +440,6 @@ namespace IBM.WMQ
                         connected = false;
                         return connected;
                     }
-                    exitsActive = true;
                 }
 
                 // if multiplexing mqfap should have a proxy queue manager
@@ -456,6 +456,7 @@ namespace IBM.WMQ
                         connected = false;
                         return connected;
                     }
+                exitsActive = true;
                 // Connection authentication runs for every conversation, new or shared.
                 if (!SendConnAuth(cno, out compCode, out reason))
                 {
@@ -1357,6 +1358,8 @@ namespace IBM.WMQ
                                 reason = MQC.MQRC_CONNECTION_ERROR;
 
                                 MQManagedClientException mqmce = new MQManagedClientException("Invalid TSH received or error status from server for START_CONV. CompCode : " + CommonConstants.MQCC_FAILED.ToString() + " Reason : " + MQC.MQRC_CONNECTION_ERROR.ToString(), CommonConstants.MQCC_FAILED, MQC.MQRC_CONNECTION_ERROR);
+                                if (commsBufferStartConv != null)
+                                    commsBufferStartConv.Free();
                                 throw mqmce;
                             }
 
@@ -1371,6 +1374,10 @@ namespace IBM.WMQ
             }
             finally
             {
+                if (commsBuffer != null)
+                {
+                    commsBuffer.Free();
+                }
                 if (trace)
                 {
                     TrAPI(probeId, "__________");
@@ -1526,26 +1533,27 @@ namespace IBM.WMQ
                                 {
                                     Monitor.Wait(waitForTSH);
                                 }
-                            }
 
-                            if (asyncTSHes != null)
-                            {
-                                // Segments are taken in the order DeliverData queued them. The
-                                // flag is cleared only when the queue is empty, so later waiters
-                                // do not block while data is still waiting.
-                                commsBuffer = (IMQCommsBuffer)asyncTSHes[0];
-                                asyncTSHes.RemoveAt(0);
-                                if (asyncTSHes.Count == 0)
+                                if (asyncTSHes != null)
                                 {
-                                    dataAvailable = false;
+                                    // Segments are taken under the lock in the order DeliverData
+                                    // queued them. The flag is cleared only when the queue is
+                                    // empty, so later waiters do not block while data is still
+                                    // waiting.
+                                    commsBuffer = (IMQCommsBuffer)asyncTSHes[0];
+                                    asyncTSHes.RemoveAt(0);
+                                    if (asyncTSHes.Count == 0)
+                                    {
+                                        dataAvailable = false;
+                                    }
+                                    bytes = commsBuffer.Buffer;
+                                    offset = 0;
+                                    length = bytes.Length;
                                 }
-                                bytes = commsBuffer.Buffer;
-                                offset = 0;
-                                length = bytes.Length;
-                            }
-                            else
-                            {
-                                throw new MQException(MQC.MQCC_FAILED, MQC.MQRC_HOST_NOT_AVAILABLE);
+                                else
+                                {
+                                    throw new MQException(MQC.MQCC_FAILED, MQC.MQRC_HOST_NOT_AVAILABLE);
+                                }
                             }
                         }
                         catch (Exception ex)
@@ -1620,6 +1628,7 @@ namespace IBM.WMQ
 
                     // The returned offset points just past the TSH, and callers read their payload
                     // from there.
+                    int tshOffset = offset;
                     offset = tsh.ReadStruct(commsBuffer.Buffer, offset);
 
                     if (!tsh.CheckTSH(tsh.Id))
@@ -1631,7 +1640,8 @@ namespace IBM.WMQ
                         if (tsh.SegmentType == 9)
                         {
                             tsh.ControlFlags1 = (byte)(tsh.ControlFlags1 & ~1);
-                            SendData(commsBuffer.Buffer, offset, length, dataLength);
+                            tsh.WriteStruct(commsBuffer.Buffer, tshOffset);
+                            SendData(commsBuffer.Buffer, tshOffset, length, dataLength);
                         }
                         else
                         {
@@ -1661,7 +1671,7 @@ namespace IBM.WMQ
             lock (recvExitLocking)
             {
                 // Only one fapconnection at a time can call receive exits
-                if (recvExitTSH != null)
+                while (recvExitTSH != null)
                 {
                     Monitor.Wait(recvExitLocking);
                 }
@@ -1729,11 +1739,11 @@ namespace IBM.WMQ
             {
                 int offset = 0;
                 int length = buffer.Buffer.Length;
-                byte[] bytes = buffer.Buffer;
+                byte[] bytes = (byte[])buffer.Buffer.Clone();
                 int dataLength = bytes.Length;
 
                 // The buffer is returned to the pool before the exits run, so the reply is kept
-                // through the bytes array taken from it above.
+                // in the copy of its array taken above.
                 if (buffer != null)
                 {
                     buffer.Free();

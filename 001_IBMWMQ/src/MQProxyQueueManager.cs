@@ -228,16 +228,11 @@ namespace IBM.WMQ
             int length = tsh.GetLength();
             int bufLength = buffer.Buffer.Length;
             byte[] msgBuf = new byte[bufLength];
-            // The whole buffer is copied first because it may be freed on the next line, and all
+            // The whole buffer is copied first because it is freed on the next line, and all
             // parsing below works only on this private copy.
             System.Buffer.BlockCopy(buffer.Buffer, 0, msgBuf, 0, bufLength);
 
-            // The buffer is freed only when no data is left in it; otherwise it stays owned by the
-            // comms layer for the bytes still unread.
-            if (buffer.DataAvailable == 0)
-            {
-                buffer.Free();
-            }
+            buffer.Free();
             
             try
             {

@@ -155,8 +155,8 @@ namespace IBM.WMQ
 					&& (null != pTraceStatus) && (-1 != *pTraceStatus))
 				{
 					// Note that for the exit function return code only a uint 
-					// is used so we need to convert our int into a uint
-					xtr_fnc_retcodeFn(pCtl, component, module, (uint) compCode);
+					// is used so we need to convert our int reason into a uint
+					xtr_fnc_retcodeFn(pCtl, component, module, (uint) reason);
 				}
 			}
 		} // Exit
