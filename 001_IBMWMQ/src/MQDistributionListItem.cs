@@ -2,7 +2,8 @@ using System;
 
 namespace IBM.WMQ
 {
-	/// <summary> A class that represents a Distribution List Item</summary>
+	/// <summary> A class that represents a Distribution List Item: one destination in a distribution
+	/// list; the codes start at zero and the names empty until a send reports back for this item.</summary>
 	public class MQDistributionListItem
 	{
 		/// <summary>SCCS Information </summary>
@@ -14,16 +15,30 @@ namespace IBM.WMQ
 		/// <summary>Class name for tracing</summary>
 		private const System.String clsName = "MQDistributionListItem";
 
-		/// <summary>The completion code for the PUT operation. Refer to <code>MQException</code> for more details.</summary>
+		/// <summary>The completion code for the PUT operation: the last-reported completion code at the
+		/// queue manager on behalf of the destination that is represented by this item in the
+		/// distribution list. Refer to <code>MQException</code> for more details.</summary>
 		public int CompletionCode = 0;
 
-		/// <summary>The reason code for the PUT operation . Refer to <code>MQException</code> for more details.</summary>
+		/// <summary>The reason code for the PUT operation: the last-reported reason code at the queue
+		/// manager on behalf of the destination that is represented by this item in the distribution
+		/// list. Refer to <code>MQException</code> for more details.</summary>
 		public int ReasonCode = 0;
 
-		/// <summary>The name of the queue.</summary>
+		/// <summary>The name of the queue: the name of the destination for the message, as reported in
+		/// the object descriptor MQOD of the MQPUT.</summary>
 		public System.String QueueName = "";
 
-		/// <summary>The name of the queue manager that owns the queue.</summary>
+		/// <summary>The name of the queue manager that owns the queue: the name of the destination queue
+		/// manager for the message, as reported in the object descriptor MQOD.</summary>
 		public System.String QueueManagerName = "";
+
+		/// <summary>
+		/// Leaves every field at its initializer, so an unsent item reads as code zero with empty
+		/// queue and manager names.
+		/// </summary>
+		public MQDistributionListItem()
+		{
+		}
 	}
 }
