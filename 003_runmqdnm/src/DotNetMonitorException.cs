@@ -12,18 +12,18 @@ namespace runmqdnm
     private const string sccsid = "@(#) MQMBID sn=p931-L221006.DE su=_dnSbd0V_Ee2dRqwBk3Fcvg pn=basedotnet/runmqdnm/pc/winnt/DotNetMonitorException.cs" ;
 
     // Message identifiers handled by DisplayMessage
-    private const uint RC_BAD_MESSAGE_FAILURE = 0x00008370;
+    private const uint rdmRC_USAGE = 0x00008370;
     /// <summary>
     /// Identifiers without a case below display nothing from DisplayMessage, so a new identifier
     /// needs its own case with the inserts it expects.
     /// </summary>
-    private const uint rdmRC_SYSTEM_QUEUE_MISSING = 0x40008371;
-    private const uint rdmRC_PCF_QUEUE_MISSING = 0x40008372;
-    private const uint rdmRC_INIT_QUEUE_MISSING = 0x40008373;
-    private const uint rdmRC_OPEN_INIT_QUEUE_REASON = 0x10008382;
-    private const uint rdmRC_CONNECT_XA_FAILED = 0x40008383;
-    private const uint rdmRC_OPEN_QUEUE_FAILED = 0x40008381;
-    private const uint rdmRC_COMPLETION_TIMEOUT_EXPIRED = 0x40008380;
+    private const uint rdmRC_UNEXPECTED_CMD_LINE_OPT = 0x40008371;
+    private const uint rdmRC_MISSING_CMD_LINE_OPT = 0x40008372;
+    private const uint rdmRC_INVALID_CMD_LINE_OPT = 0x40008373;
+    private const uint rdmRC_BAD_MESSAGE_SUCCESS = 0x10008382;
+    private const uint rdmRC_BAD_MESSAGE_FAILURE = 0x40008383;
+    private const uint rdmRC_TOO_MANY_VALID_CLASSES = 0x40008381;
+    private const uint rdmRC_NOT_ENOUGH_VALID_CLASSES = 0x40008380;
 
     // Define Field Names
 
@@ -73,22 +73,21 @@ namespace runmqdnm
       IBM.WMQ.CommonServices.SetValidInserts();
       switch (this.exceptionType)
       {
-        // A bad-message failure shows only the generic bad-message text, which is added after the
-        // switch.
-        case RC_BAD_MESSAGE_FAILURE:
+        // A usage request shows only the usage text, which is added after the switch.
+        case rdmRC_USAGE:
           additionalMessage = true;
           break;
-        case rdmRC_SYSTEM_QUEUE_MISSING:
+        case rdmRC_UNEXPECTED_CMD_LINE_OPT:
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
           IBM.WMQ.CommonServices.DisplayMessage(null, exceptionType, 0x00000020);
           additionalMessage = true;
           break;
-        case rdmRC_PCF_QUEUE_MISSING:
+        case rdmRC_MISSING_CMD_LINE_OPT:
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
           IBM.WMQ.CommonServices.DisplayMessage(null, exceptionType, 0x00000020);
           additionalMessage = true;
           break;
-        case rdmRC_INIT_QUEUE_MISSING:
+        case rdmRC_INVALID_CMD_LINE_OPT:
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
           IBM.WMQ.CommonServices.CommentInsert2 = this.strValue2;
           IBM.WMQ.CommonServices.DisplayMessage(null, exceptionType, 0x00000020);
@@ -96,7 +95,7 @@ namespace runmqdnm
           break;
         // Here the first string is the queue manager name passed as the message source, so the
         // comment inserts come from the second and third strings instead of the first.
-        case rdmRC_OPEN_INIT_QUEUE_REASON:
+        case rdmRC_BAD_MESSAGE_SUCCESS:
           IBM.WMQ.CommonServices.ArithInsert1 = (uint)this.intValue;
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue2;
           IBM.WMQ.CommonServices.CommentInsert2 = this.strValue3;
@@ -105,30 +104,30 @@ namespace runmqdnm
           IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0x00000020);
           IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0xF0000010);
           break;
-        case rdmRC_CONNECT_XA_FAILED:
+        case rdmRC_BAD_MESSAGE_FAILURE:
           IBM.WMQ.CommonServices.ArithInsert1 = (uint)this.intValue;
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue2;
           IBM.WMQ.CommonServices.CommentInsert2 = this.strValue3;
           IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0x00000020);
           IBM.WMQ.CommonServices.DisplayMessage(this.strValue1, this.exceptionType, 0xF0000010);
           break;
-        case rdmRC_OPEN_QUEUE_FAILED:
+        case rdmRC_TOO_MANY_VALID_CLASSES:
           IBM.WMQ.CommonServices.ArithInsert1 = (uint)this.intValue;
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
           IBM.WMQ.CommonServices.DisplayMessage(null, this.exceptionType, 0x00000020);
           break;
-        case rdmRC_COMPLETION_TIMEOUT_EXPIRED:
+        case rdmRC_NOT_ENOUGH_VALID_CLASSES:
           IBM.WMQ.CommonServices.CommentInsert1 = this.strValue1;
           IBM.WMQ.CommonServices.DisplayMessage(null, this.exceptionType, 0x00000020);
           break;
         default:
           break;
       }
-      // The queue-missing cases fall through to here so the missing-queue detail is followed by
-      // the generic bad-message text.
+      // The command-line option cases fall through to here so the option error is followed by
+      // the usage text.
       if (additionalMessage)
       {
-        IBM.WMQ.CommonServices.DisplayMessage(null, DotNetMonitorException.RC_BAD_MESSAGE_FAILURE, 0x00000020);
+        IBM.WMQ.CommonServices.DisplayMessage(null, DotNetMonitorException.rdmRC_USAGE, 0x00000020);
       }
     }
   }
