@@ -12,10 +12,9 @@ namespace runmqdnm
   {
     // Application return codes; Main subtracts 28672 to give the process exit code.
     public const uint rdmRC_INVALID_CMD_LINE = 28692;   // exit 20
-    public const uint RC_QM_MGR_STOPPING = 28712;       // exit 40: connection to the queue manager lost
-    public const uint RC_QUEUE_INFO_CHANGED = 28721;    // exit 49: queue manager quiescing or stopping
+    public const uint rdmRC_Q_MGR_UNAVAILABLE = 28712;  // exit 40: queue manager not available or connection lost
+    public const uint rdmRC_Q_MGR_STOPPING = 28721;     // exit 49: queue manager quiescing or stopping
     public const uint rdmRC_UNEXPECTED = 28743;         // exit 71
-    public const uint RC_UNEXPECTED = rdmRC_UNEXPECTED;
     public const uint rdmRC_Q_MGR_NAME = 28744;         // exit 72
     public const uint rdmRC_Q_NAME = 28757;             // exit 85
 
@@ -35,7 +34,7 @@ namespace runmqdnm
     public const uint rdmRC_BAD_MESSAGE_SUCCESS = 0x10008382;
     public const uint rdmRC_BAD_MESSAGE_FAILURE = 0x40008383;
 
-    // Trace ids of the traced methods (DotNetMonitorTran uses 2, 12, 14 and 16 literally)
+    // Trace ids of the traced methods (DotNetMonitorTran uses 2 and 16 literally)
     public const uint rdmTrSetThreadState = 1;
     public const uint rdmTrParseCmdLine = 3;
     public const uint rdmTrInitInstance = 4;

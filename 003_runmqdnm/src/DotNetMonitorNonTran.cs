@@ -261,7 +261,7 @@ namespace runmqdnm
       }
       catch (DotNetMonitorException ex)
       {
-        DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_UNEXPECTED;
+        DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_UNEXPECTED;
         completionCode = ex.exceptionType;
       }
       catch (MQException ex)
@@ -272,16 +272,16 @@ namespace runmqdnm
           // Clearing the queue stops the finally block from closing a handle on a connection that
           // is gone.
           case MQC.MQRC_CONNECTION_BROKEN:
-            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_QM_MGR_STOPPING;
+            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_Q_MGR_UNAVAILABLE;
             queue = null;
             break;
           case MQC.MQRC_Q_MGR_STOPPING:
-            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_QUEUE_INFO_CHANGED;
+            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_Q_MGR_STOPPING;
             queue = null;
             break;
           // The queue is kept here, so it is still closed in the finally block.
           case MQC.MQRC_Q_MGR_QUIESCING:
-            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_QUEUE_INFO_CHANGED;
+            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_Q_MGR_STOPPING;
             break;
           // Get-inhibited still ends processing and its reason becomes the completion code, but
           // applicationRC stays unchanged.
@@ -291,7 +291,7 @@ namespace runmqdnm
             break;
           default:
             // Assume all other reason codes are unexpected
-            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_UNEXPECTED;
+            DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_UNEXPECTED;
             CommonServices.SetValidInserts();
             CommonServices.ArithInsert1 = (uint)ex.ReasonCode;
             CommonServices.DisplayMessage(QMgrName, DotNetMonitorBaseObject.rdmRC_UNEXPECTED_ERROR, 0x00000020);
@@ -302,7 +302,7 @@ namespace runmqdnm
       }
       catch (System.Exception ex)
       {
-        DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_UNEXPECTED;
+        DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_UNEXPECTED;
         completionCode = DotNetMonitorBaseObject.rdmRC_UNEXPECTED_EXCEPTION;
         DotNetMonitorBaseObject.DisplayUnexpectedException(ex);
         DotNetMonitorBaseObject.TrException(DotNetMonitorBaseObject.etDNM_PROCESSQ, ex);
@@ -324,7 +324,7 @@ namespace runmqdnm
         }
         catch (System.Exception ex)
         {
-          DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.RC_UNEXPECTED;
+          DotNetMonitorBaseObject.applicationRC = DotNetMonitorBaseObject.rdmRC_UNEXPECTED;
           completionCode = DotNetMonitorBaseObject.rdmRC_UNEXPECTED_EXCEPTION;
           DotNetMonitorBaseObject.TrException(DotNetMonitorBaseObject.etDNM_PROCESSQ, ex);
         }

@@ -202,7 +202,7 @@ namespace runmqdnm
       AppInstance.SetThreadState(threadID, DotNetMonitorApp.state.ACTIVE);
 
       // Trace our entry
-      TrEntry(12);
+      TrEntry(etDNM_PROCESSQ);
 
       try
       {
@@ -307,7 +307,7 @@ namespace runmqdnm
       catch (COMException comex)
       {
         // Set the correct application RC
-        applicationRC = 28743;
+        applicationRC = rdmRC_UNEXPECTED;
 
         // MQ doesn't thrown COMExceptions so don't expect this, likely to be a COM+ failure,
         // set the necessary RC.
@@ -321,12 +321,12 @@ namespace runmqdnm
         // carried in ArithInsert1, so SetValidInserts must come first.
         CommonServices.DisplayMessage(this.QMgrName, rdmRC_UNEXPECTED_ERROR, 0xF0000010);
 
-        TrException(12, comex);
+        TrException(etDNM_PROCESSQ, comex);
       }
       catch (DotNetMonitorException dnmex)
       {
         // Set the correct application RC
-        applicationRC = 28743;
+        applicationRC = rdmRC_UNEXPECTED;
 
         // Retrieve the return code from the DotNetMonitorException
         rc = dnmex.exceptionType;
@@ -337,18 +337,18 @@ namespace runmqdnm
         switch (mqex.ReasonCode)
         {
           case MQC.MQRC_CONNECTION_BROKEN:
-            applicationRC = 28712;
+            applicationRC = rdmRC_Q_MGR_UNAVAILABLE;
             break;
           case MQC.MQRC_Q_MGR_QUIESCING:
           case MQC.MQRC_Q_MGR_STOPPING:
-            applicationRC = 28721;
+            applicationRC = rdmRC_Q_MGR_STOPPING;
             break;
           // A get-inhibited queue keeps its application code, so nothing extra is reported. The
           // reason code is still stored in rc, so the thread ends as ENDED.
           case MQC.MQRC_GET_INHIBITED:
             break;
           default:
-            applicationRC = 28743;
+            applicationRC = rdmRC_UNEXPECTED;
 
             // Report the error
             CommonServices.SetValidInserts();
@@ -366,7 +366,7 @@ namespace runmqdnm
       catch (Exception ex)
       {
         // Set the correct application RC
-        applicationRC = 28743;
+        applicationRC = rdmRC_UNEXPECTED;
 
         // Flag an unexpected exception
         rc = rdmRC_UNEXPECTED_EXCEPTION;
@@ -375,7 +375,7 @@ namespace runmqdnm
         DisplayUnexpectedException(ex);
 
         // Enter the exception into the trace
-        TrException(12, ex);
+        TrException(etDNM_PROCESSQ, ex);
       }
       finally
       {
@@ -392,7 +392,7 @@ namespace runmqdnm
         }
 
         // Trace our exit
-        TrExit(12, rc);
+        TrExit(etDNM_PROCESSQ, rc);
 
         // Signal the monitor that we've finished
         CompleteEvent.Set();
@@ -848,7 +848,7 @@ namespace runmqdnm
             // Thrown after the commit vote so that the caller displays which queue received the
             // message. Because it is thrown from finally, it replaces any exception already in
             // flight.
-            DotNetMonitorException ex = new DotNetMonitorException((uint)rdmRC_BAD_MESSAGE_SUCCESS);
+            DotNetMonitorException ex = new DotNetMonitorException(rdmRC_BAD_MESSAGE_SUCCESS);
 
             // Need to determine which queue we wrote to
             switch (putQueueIndicator)

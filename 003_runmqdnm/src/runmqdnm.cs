@@ -162,7 +162,7 @@ namespace runmqdnm
       catch (Exception ex)
       {
         // Set the correct application RC
-        DotNetMonitorBaseObject.applicationRC = 28743;
+        DotNetMonitorBaseObject.applicationRC = rdmRC_UNEXPECTED;
         // Any exception escaping the monitor thread setup is reported and turned into exit code
         // 71. It is not allowed to propagate out of Main.
         DisplayUnexpectedException(ex);
