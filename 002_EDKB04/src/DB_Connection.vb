@@ -14,12 +14,10 @@ Public Class DB_Connection
 
             oread = File.OpenText(appPath & "edokaconn.cfg")
             sConnectionString_edoka = oread.ReadLine
-            sConnectionString_edoka = sConnectionString_edoka
             oread.Close()
             'journale connection 
             oread = File.OpenText(appPath & "journaleconn.cfg")
             sConnectionString_journale = oread.ReadLine
-            sConnectionString_journale = sConnectionString_journale
             oread.Close()
             conn_edoka.sConnectionString = sConnectionString_edoka
             conn_journale.sConnectionString = sConnectionString_journale

@@ -439,7 +439,7 @@ Public Class EDKB04OP
                 If Globals.Params.WaitForBrake > 0 Then
                     Dim startTime = Date.Now
 
-                    Threading.Thread.Sleep(CInt(Globals.Params.WaitForBrake))
+                    Threading.Thread.Sleep(Globals.Params.WaitForBrake)
 
                     Dim stoppTime = Date.Now
                     Dim elapsedTicks = stoppTime.Ticks - startTime.Ticks

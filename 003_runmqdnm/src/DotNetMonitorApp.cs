@@ -90,7 +90,7 @@ namespace runmqdnm
         {
             // The state is read before the mutex is taken, so the same-state check below can act
             // on a value another thread is changing.
-            state prevState = (state)threadState[threadID];
+            state prevState = threadState[threadID];
             TrEntry(rdmTrSetThreadState);
             try
             {
@@ -318,24 +318,24 @@ namespace runmqdnm
                     {
                         if (optIdx == -1)
                         {        // Looking for a switch
-                            arg = ((string)triggeredUserData[argIdx]).ToString();
+                            arg = triggeredUserData[argIdx].ToString();
                             validOptIdx = cmdLineParms.Count;
                             // A bare "?" (with no option prefix) asks for usage.
-                            if (((string)triggeredUserData[argIdx]).ToString().Equals("?"))
+                            if (triggeredUserData[argIdx].ToString().Equals("?"))
                             {
                                 throw new DotNetMonitorException(rdmRC_USAGE);
                             }
                             // Only the first character is checked for '-' or '/'; an argument
                             // without either prefix is rejected below as unexpected.
-                            if (((string)triggeredUserData[argIdx]).ToString().IndexOfAny(VALID_OPT_INITIATORS, 0, 1) != -1)
+                            if (triggeredUserData[argIdx].ToString().IndexOfAny(VALID_OPT_INITIATORS, 0, 1) != -1)
                             {
-                                triggeredUserData[argIdx] = ((string)triggeredUserData[argIdx]).ToString().Substring(1);
+                                triggeredUserData[argIdx] = triggeredUserData[argIdx].ToString().Substring(1);
                                 validOptIdx = 0;
                                 while (validOptIdx < cmdLineParms.Count)
                                 {  // Check that the command line options are valid ...
                                     // Options match by prefix, first in list order, so "-mQM1" is
                                     // -m with the value QM1 attached.
-                                    if (((string)triggeredUserData[argIdx]).ToString().StartsWith(cmdLineParms[validOptIdx].ToString()))
+                                    if (triggeredUserData[argIdx].ToString().StartsWith(cmdLineParms[validOptIdx].ToString()))
                                     {
                                         break;       // Found, proceed
                                     }
@@ -349,13 +349,13 @@ namespace runmqdnm
                             optIdx = validOptIdx;   // Get ready to read the option value ...
                             // The value may follow the letter directly; otherwise the loop reads
                             // it from the next argument.
-                            if (((string)triggeredUserData[argIdx]).ToString().Length > ((string)cmdLineParms[validOptIdx]).ToString().Length)
+                            if (triggeredUserData[argIdx].ToString().Length > cmdLineParms[validOptIdx].ToString().Length)
                             {
-                                triggeredUserData[argIdx] = ((string)triggeredUserData[argIdx]).ToString().Substring(((string)cmdLineParms[validOptIdx]).ToString().Length);
+                                triggeredUserData[argIdx] = triggeredUserData[argIdx].ToString().Substring(cmdLineParms[validOptIdx].ToString().Length);
                             }
                             else
                             {
-                                switch (((string)cmdLineParms[optIdx]).ToString())
+                                switch (cmdLineParms[optIdx].ToString())
                                 {
                                     // Consider methods that do not use arguments here ...
                                     case "d":                     // Convert message data ...
@@ -375,86 +375,86 @@ namespace runmqdnm
                         if (optIdx != -1)
                         {       // Read the valid option parameter ...
                             bool argOK = true;
-                            switch (((string)cmdLineParms[optIdx]).ToString())
+                            switch (cmdLineParms[optIdx].ToString())
                             {
                                 // Consider methods that use arguments here ...
                                 case "m":
-                                    qmName = ((string)triggeredUserData[argIdx]).ToString();
+                                    qmName = triggeredUserData[argIdx].ToString();
                                     TrText(rdmTrParseCmdLine, "Qmgr : '" + qmName + "'");
                                     break;
                                 case "q":
-                                    queueName = ((string)triggeredUserData[argIdx]).ToString();
+                                    queueName = triggeredUserData[argIdx].ToString();
                                     TrText(rdmTrParseCmdLine, "Queue : '" + queueName + "'");
                                     break;
                                 case "a":
-                                    assemblyName = ((string)triggeredUserData[argIdx]).ToString();
+                                    assemblyName = triggeredUserData[argIdx].ToString();
                                     TrText(rdmTrParseCmdLine, "Assembly : '" + assemblyName + "'");
                                     break;
                                 case "c":
-                                    clsName = ((string)triggeredUserData[argIdx]).ToString();
+                                    clsName = triggeredUserData[argIdx].ToString();
                                     TrText(rdmTrParseCmdLine, "Class : '" + clsName + "'");
                                     break;
                                 case "t":
                                     try
                                     {
-                                        timeout = Convert.ToInt32(((string)triggeredUserData[argIdx]).ToString());
+                                        timeout = Convert.ToInt32(triggeredUserData[argIdx].ToString());
                                         TrText(rdmTrParseCmdLine, "Timeout : " + timeout);
                                     }
                                     catch (Exception)
                                     {
-                                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString(), ((string)triggeredUserData[argIdx]).ToString());
+                                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString(), triggeredUserData[argIdx].ToString());
                                     }
                                     break;
                                 case "u":
-                                    userParam = ((string)triggeredUserData[argIdx]).ToString();
+                                    userParam = triggeredUserData[argIdx].ToString();
                                     TrText(rdmTrParseCmdLine, "Param : '" + userParam + "'");
                                     break;
                                 case "n":
                                     try
                                     {
-                                        maxThreads = Convert.ToInt32(((string)triggeredUserData[argIdx]).ToString());
+                                        maxThreads = Convert.ToInt32(triggeredUserData[argIdx].ToString());
                                         TrText(rdmTrParseCmdLine, "MaxThreads : " + maxThreads);
                                     }
                                     catch (Exception)
                                     {
-                                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString(), ((string)triggeredUserData[argIdx]).ToString());
+                                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString(), triggeredUserData[argIdx].ToString());
                                     }
                                     break;
                                 case "b":
                                     try
                                     {
-                                        backoutThreshold = Convert.ToInt32(((string)triggeredUserData[argIdx]).ToString());
+                                        backoutThreshold = Convert.ToInt32(triggeredUserData[argIdx].ToString());
                                         TrText(rdmTrParseCmdLine, "Backout Threshold : " + backoutThreshold);
                                     }
                                     catch (Exception)
                                     {
-                                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString(), ((string)triggeredUserData[argIdx]).ToString());
+                                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString(), triggeredUserData[argIdx].ToString());
                                     }
                                     break;
                                 case "r":
-                                    backoutQueueName = ((string)triggeredUserData[argIdx]).ToString();
+                                    backoutQueueName = triggeredUserData[argIdx].ToString();
                                     TrText(rdmTrParseCmdLine, "Backout Queue : '" + backoutQueueName);
                                     break;
                                 case "s":
                                     // Only the first letter matters, case-insensitively: Y, N or
                                     // P. An empty value throws from Substring and is reported as
                                     // unexpected.
-                                    switch (((string)triggeredUserData[argIdx]).ToString().Substring(0, 1).ToUpper())
+                                    switch (triggeredUserData[argIdx].ToString().Substring(0, 1).ToUpper())
                                     {
                                         case "Y": syncpointOption = MQC.MQGMO_SYNCPOINT; break;
                                         case "N": syncpointOption = MQC.MQGMO_NO_SYNCPOINT; break;
                                         case "P": syncpointOption = MQC.MQGMO_SYNCPOINT_IF_PERSISTENT; break;
-                                        default: throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString(), ((string)triggeredUserData[argIdx]).ToString());
+                                        default: throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString(), triggeredUserData[argIdx].ToString());
                                     }
                                     TrText(rdmTrParseCmdLine, "Syncpoint : '" + triggeredUserData[argIdx] + "'");
                                     break;
                                 case "p":
-                                    switch (((string)triggeredUserData[argIdx]).ToString().Substring(0, 1).ToUpper())
+                                    switch (triggeredUserData[argIdx].ToString().Substring(0, 1).ToUpper())
                                     {
                                         case "N": pmoOptions = MQC.MQPMO_DEFAULT_CONTEXT; break;
                                         case "I": pmoOptions = MQC.MQPMO_PASS_IDENTITY_CONTEXT; break;
                                         case "A": pmoOptions = MQC.MQPMO_PASS_ALL_CONTEXT; break;
-                                        default: throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString(), ((string)triggeredUserData[argIdx]).ToString());
+                                        default: throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString(), triggeredUserData[argIdx].ToString());
                                     }
                                     TrText(rdmTrParseCmdLine, "PassContext : '" + triggeredUserData[argIdx] + "'");
                                     break;
@@ -468,7 +468,7 @@ namespace runmqdnm
                             }
                             else
                             {
-                                throw new DotNetMonitorException(rdmRC_UNEXPECTED_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString());
+                                throw new DotNetMonitorException(rdmRC_UNEXPECTED_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString());
                             }
                             continue;        // Proceed to next argument ...
                         }
@@ -476,7 +476,7 @@ namespace runmqdnm
                     // The last option was left expecting a value that never came.
                     if (optIdx != -1)
                     {       // Option given without a value ...
-                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + ((string)cmdLineParms[optIdx]).ToString(), "");
+                        throw new DotNetMonitorException(rdmRC_INVALID_CMD_LINE_OPT, "-" + cmdLineParms[optIdx].ToString(), "");
                     }
                 }
 
@@ -543,7 +543,7 @@ namespace runmqdnm
             catch (Exception unexpectedException)
             {
                 applicationRC = rdmRC_UNEXPECTED;
-                rc = (uint)rdmRC_UNEXPECTED_EXCEPTION;
+                rc = rdmRC_UNEXPECTED_EXCEPTION;
                 DisplayUnexpectedException(unexpectedException);
                 TrException(rdmTrParseCmdLine, unexpectedException);
             }
@@ -707,7 +707,7 @@ namespace runmqdnm
                         CommonServices.DisplayMessage(null, rdmRC_Q_MGR_NAME_ERROR, 32u);
                         break;
                     case MQC.MQRC_Q_MGR_NOT_AVAILABLE:
-                        applicationRC = 28712;
+                        applicationRC = rdmRC_Q_MGR_UNAVAILABLE;
                         CommonServices.CommentInsert1 = qmName;
                         CommonServices.DisplayMessage(null, rdmRC_Q_MGR_NOT_AVAILABLE, 32u);
                         break;
@@ -717,7 +717,7 @@ namespace runmqdnm
                         CommonServices.DisplayMessage(qmName, rdmRC_QUEUE_NAME_ERROR, 32u);
                         break;
                     case MQC.MQRC_INSTALLATION_MISMATCH:
-                        applicationRC = 28712;
+                        applicationRC = rdmRC_Q_MGR_UNAVAILABLE;
                         CommonServices.DisplayMessage(null, 536896146u, 32u);
                         break;
                     default:
@@ -731,7 +731,7 @@ namespace runmqdnm
             catch (FileNotFoundException)
             {
                 applicationRC = rdmRC_INVALID_CMD_LINE;
-                rc = (uint)rdmRC_ASSEMBLY_NOT_FOUND;
+                rc = rdmRC_ASSEMBLY_NOT_FOUND;
                 CommonServices.SetValidInserts();
                 CommonServices.CommentInsert1 = assemblyName;
                 CommonServices.DisplayMessage(null, rdmRC_ASSEMBLY_NOT_FOUND, 32u);
@@ -740,7 +740,7 @@ namespace runmqdnm
             catch (Exception exc)
             {
                 applicationRC = rdmRC_UNEXPECTED;
-                rc = (uint)rdmRC_UNEXPECTED_EXCEPTION;
+                rc = rdmRC_UNEXPECTED_EXCEPTION;
                 DisplayUnexpectedException(exc);
                 TrException(rdmTrInitInstance, exc);
             }
@@ -761,7 +761,7 @@ namespace runmqdnm
             try
             {
                 int[] attributeSelector = { MQC.MQIA_BACKOUT_THRESHOLD };
-                int[] intAttrs = new int[(attributeSelector.Length)];
+                int[] intAttrs = new int[attributeSelector.Length];
 
                 if (qm.IsConnected)
                 {
@@ -787,7 +787,7 @@ namespace runmqdnm
                 qm.Inquire(attrs, null, attrBytes);
                 // The name is fixed-width and blank-padded; an all-blank value means none is set
                 // and becomes null, otherwise it is cut at the first blank.
-                deadQueueName = (Encoding.ASCII.GetString(attrBytes, 0, MQC.MQ_Q_NAME_LENGTH)).ToString();
+                deadQueueName = Encoding.ASCII.GetString(attrBytes, 0, MQC.MQ_Q_NAME_LENGTH);
                 int spcIdx = deadQueueName.IndexOf(" ");
                 switch (spcIdx)
                 {
@@ -816,7 +816,7 @@ namespace runmqdnm
                     int[] attrs = { MQC.MQCA_BACKOUT_REQ_Q_NAME };
                     byte[] attrBytes = new byte[48];
                     queue.Inquire(attrs, null, attrBytes);
-                    backoutQueueName = (Encoding.ASCII.GetString(attrBytes, 0, MQC.MQ_Q_NAME_LENGTH)).ToString();
+                    backoutQueueName = Encoding.ASCII.GetString(attrBytes, 0, MQC.MQ_Q_NAME_LENGTH);
                     int spcIdx = backoutQueueName.IndexOf(" ");
                     switch (spcIdx)
                     {
@@ -901,7 +901,7 @@ namespace runmqdnm
                 try
                 {
                     int[] attributeSelector = { MQC.MQIA_OPEN_INPUT_COUNT };
-                    int[] intAttrs = new int[(attributeSelector.Length)];
+                    int[] intAttrs = new int[attributeSelector.Length];
 
                     queue.Inquire(attributeSelector, intAttrs, null);
                     retVal = intAttrs[0];
@@ -980,7 +980,7 @@ namespace runmqdnm
             }
             catch (Exception exc)
             {
-                rc = (uint)rdmRC_UNEXPECTED_EXCEPTION;
+                rc = rdmRC_UNEXPECTED_EXCEPTION;
                 DisplayUnexpectedException(exc);
                 TrException(rdmTrMonitorQueue, exc);
             }
@@ -1073,7 +1073,7 @@ namespace runmqdnm
             }
             catch (Exception exc)
             {
-                rc = (uint)rdmRC_UNEXPECTED_EXCEPTION;
+                rc = rdmRC_UNEXPECTED_EXCEPTION;
                 DisplayUnexpectedException(exc);
                 TrException(rdmTrCreateMonitorThread, exc);
             }

@@ -33,7 +33,7 @@ namespace IBM.WMQ.Nmqi
       // Read the config file
       Configuration config = ConfigurationManager.OpenExeConfiguration(new MQDnetAppConfigReader().GetExePath());
 
-      Hashtable properties = new Hashtable(); ;
+      Hashtable properties = new Hashtable();
 
       // Obtain a reference to the connection settings section
       ConfigurationSectionGroup sectionGroup = config.GetSectionGroup("IBM.WMQ");
@@ -53,7 +53,7 @@ namespace IBM.WMQ.Nmqi
           XmlDocument document = new XmlDocument();
           document.Load(new StringReader(s));
           NameValueSectionHandler handler = new NameValueSectionHandler();
-          nvc = (System.Collections.Specialized.NameValueCollection)handler.Create(null, null, document.DocumentElement);
+          nvc = (NameValueCollection)handler.Create(null, null, document.DocumentElement);
           break;
         }
       }
@@ -76,7 +76,7 @@ namespace IBM.WMQ.Nmqi
           foreach (string key in keys)
           {
             // Get the key/value pair
-            string[] val = (string[])nvc.GetValues(key);
+            string[] val = nvc.GetValues(key);
 
             switch (key)
             {
