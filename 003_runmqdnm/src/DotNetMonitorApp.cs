@@ -783,7 +783,7 @@ namespace runmqdnm
             try
             {
                 int[] attrs = { MQC.MQCA_DEAD_LETTER_Q_NAME };
-                byte[] attrBytes = new byte[48];
+                byte[] attrBytes = new byte[MQC.MQ_Q_NAME_LENGTH];
                 qm.Inquire(attrs, null, attrBytes);
                 // The name is fixed-width and blank-padded; an all-blank value means none is set
                 // and becomes null, otherwise it is cut at the first blank.
@@ -814,7 +814,7 @@ namespace runmqdnm
                 try
                 {
                     int[] attrs = { MQC.MQCA_BACKOUT_REQ_Q_NAME };
-                    byte[] attrBytes = new byte[48];
+                    byte[] attrBytes = new byte[MQC.MQ_Q_NAME_LENGTH];
                     queue.Inquire(attrs, null, attrBytes);
                     backoutQueueName = Encoding.ASCII.GetString(attrBytes, 0, MQC.MQ_Q_NAME_LENGTH);
                     int spcIdx = backoutQueueName.IndexOf(" ");

@@ -472,8 +472,8 @@ namespace runmqdnm
 
               // Queue and queue manager names are fixed 48-character fields in the header, so
               // shorter names are padded with spaces.
-              deadMessage.WriteString(Parent.QueueName.PadRight(48, ' '));
-              deadMessage.WriteString(Parent.QMgrName.PadRight(48, ' '));
+              deadMessage.WriteString(Parent.QueueName.PadRight(MQC.MQ_Q_NAME_LENGTH, ' '));
+              deadMessage.WriteString(Parent.QMgrName.PadRight(MQC.MQ_Q_MGR_NAME_LENGTH, ' '));
               deadMessage.WriteInt4(message.Encoding);
               deadMessage.WriteInt4(message.CharacterSet);
               deadMessage.WriteString(message.Format);
@@ -483,15 +483,15 @@ namespace runmqdnm
 
               // The application name field is 28 characters; longer paths keep their last 28, e.g.
               // a 40-character path loses its first 12.
-              if (Parent.AppInstance.RunmqdnmLocation.Length < 28)
+              if (Parent.AppInstance.RunmqdnmLocation.Length < MQC.MQ_PUT_APPL_NAME_LENGTH)
               {
                 // pad out to the right if insufficient length
-                deadMessage.WriteString(Parent.AppInstance.RunmqdnmLocation.PadRight(28, ' '));
+                deadMessage.WriteString(Parent.AppInstance.RunmqdnmLocation.PadRight(MQC.MQ_PUT_APPL_NAME_LENGTH, ' '));
               }
               else
               {
                 // truncate from left if too great a length
-                deadMessage.WriteString(Parent.AppInstance.RunmqdnmLocation.Substring(Parent.AppInstance.RunmqdnmLocation.Length - 28));
+                deadMessage.WriteString(Parent.AppInstance.RunmqdnmLocation.Substring(Parent.AppInstance.RunmqdnmLocation.Length - MQC.MQ_PUT_APPL_NAME_LENGTH));
               }
 
               // This approach needed for 4 digit year

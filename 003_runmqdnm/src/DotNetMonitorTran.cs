@@ -754,7 +754,7 @@ namespace runmqdnm
           {
             // This caps the wait that the next get will use. The gmo above already holds the old
             // Timeout. The cap also stays in parent.Timeout for the rest of the run.
-            if (parent.Timeout == -1 || parent.Timeout > parent.LoopTimeout)
+            if (parent.Timeout == MQC.MQWI_UNLIMITED || parent.Timeout > parent.LoopTimeout)
             {
               parent.Timeout = parent.LoopTimeout;
             }
