@@ -134,12 +134,8 @@ namespace IBM.WMQ
         internal MQFAPConnection(NmqiEnvironment nmqiEnv, MQChannelDefinition channelDef)
             : base(nmqiEnv)
         {
-            String methodName = sccsid;
             int ccsid_int;
-            Object[] tempObjArray = new Object[2];
-            tempObjArray[0] = nmqiEnv;
-            tempObjArray[1] = channelDef;
-            TrConstructor(methodName, tempObjArray);
+            TrConstructor(sccsid, new object[] { nmqiEnv, channelDef });
 
             // A CCSID of 0 or below in the configuration falls back to the ASCII encoding's
             // Windows code page.

@@ -54,10 +54,7 @@ namespace IBM.WMQ
         /// <param name="pool">The buffer pool tracking buffers for the fap comms layer.</param>        
         internal MQProxyQueueManager(MQFAPConnection connection, MQCommsBufferPool pool)
         {
-            object[] tempObject = new object[2];
-            tempObject[0] = connection;
-            tempObject[1] = pool;
-            TrConstructor(sccsid, tempObject);
+            TrConstructor(sccsid, new object[] { connection, pool });
 
             // The connection and the buffer pool are kept for every proxy queue created later, so
             // all of those queues share this pool.
